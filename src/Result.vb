@@ -97,8 +97,8 @@ Module Result
                 End If
             Case 2
                 If glExpType = 0 Then
-                    ' Reached only when the scan above stopped early, leaving i at 0.
-                    If i = 0 Then
+                    ' Reached only when every item has both electrode fields at 1 or more.
+                    If i = 1 Then
                         MEstPlotMedianValues()
                     End If
                 ElseIf glExpType = 2 Then
@@ -347,8 +347,8 @@ Module Result
             For j = 2 To lRetEl2 + 1
                 For k = j To lRetEl2 + 2
                     If Val(.Item(0, j)) > Val(.Item(0, k)) Then
-                        ReDim sArr(xi)
-                        For xi = 0 To lRetEl1 + 1
+                        ReDim sArr(.ItemCount - 1)
+                        For xi = 0 To .ItemCount - 1
                             sArr(xi) = .Item(xi, j)
                             .Item(xi, j) = .Item(xi, k)
                             .Item(xi, k) = sArr(xi)

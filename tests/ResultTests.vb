@@ -98,8 +98,22 @@ Public Class ResultTests
 
     <Fact>
     Public Sub RankingTableSortsRightElectrodeColumns()
-        SetItems(1, sMEst, "2,7,100,0,0", "2,7,100,1,0", "2,5,100,0,0", "4,5,100,1,1", "4,7,100,1,1")
-        Assert.Equal({"Pulse Period|El L \ El R|5|7", "100|2|100.0|50.0", "100|4|100.0|100.0"}, ShowRows(1))
+        SetItems(1, sMEst, "2,7,100,0,0", "2,7,100,1,0", "2,5,100,0,0", "2,5,200,1,1", "4,7,200,1,1", "4,5,100,0,1")
+        Assert.Equal({"Pulse Period|El L \ El R|5|7", "100|2|100.0|50.0", "200|2|100.0|", "100|4|0.0|", "200|4||100.0"}, ShowRows(1))
+    End Sub
+
+    <Fact>
+    Public Sub PlotSendsTheMedianCellsToMatlab()
+        Dim sFile As String = IO.Path.GetTempFileName()
+        Dim sOut As New IO.StringWriter
+        Dim oldOut As IO.TextWriter = Console.Out
+
+        IO.File.WriteAllLines(sFile, {sMEst, "3,4,100,0,50", "3,4,100,0,70", "3,4,100,1,20", "5,6,100,0,30"})
+        Console.SetOut(sOut)
+        FWintern.Main({sFile, "0", "2"})
+        Console.SetOut(oldOut)
+        IO.File.Delete(sFile)
+        Assert.Equal({"clear cellL cellR;", "cellL{1}=[3 50 70];cellL{2}=[5 30];", "cellR{1}=[4 20];", "PlotPitchEst(cellL,cellR);"}, Split(sOut.ToString().Trim(), Environment.NewLine))
     End Sub
 
     <Fact>
