@@ -11,7 +11,6 @@ Public Class clsItemList
     Public Sub New()
         View = View.Details
         GridLines = True
-        FullRowSelect = True
     End Sub
 
     ''' <summary>Adds a column at the right; rows that exist get an empty cell there.</summary>
