@@ -31,9 +31,6 @@ Public Class clsItemList
             Dim xi As Integer
             Dim lvi As ListViewItem
 
-            Do While Items.Count > lValue
-                Items.RemoveAt(Items.Count - 1)
-            Loop
             Do While Items.Count < lValue
                 lvi = Items.Add("")
                 For xi = 2 To Columns.Count
