@@ -705,14 +705,14 @@ Module Result
                 lCnt1 = lCnt1 + 1
                 sL = sL & "cellL{" & lCnt1 & "}=[" & sRet(zi).lEl
                 For xi = 0 To sRet(zi).lCnt - 1
-                    sL = sL & " " & sRet(zi).sArr(xi)
+                    sL = sL & " " & sRet(zi).sArr(xi).ToString(Globalization.CultureInfo.InvariantCulture)
                 Next xi
                 sL = sL & "];"
             Else
                 lCnt2 = lCnt2 + 1
                 sR = sR & "cellR{" & lCnt2 & "}=[" & sRet(zi).lEl
                 For xi = 0 To sRet(zi).lCnt - 1
-                    sR = sR & " " & sRet(zi).sArr(xi)
+                    sR = sR & " " & sRet(zi).sArr(xi).ToString(Globalization.CultureInfo.InvariantCulture)
                 Next xi
                 sR = sR & "];"
             End If

@@ -107,13 +107,17 @@ Public Class ResultTests
         Dim sFile As String = IO.Path.GetTempFileName()
         Dim sOut As New IO.StringWriter
         Dim oldOut As IO.TextWriter = Console.Out
+        Dim oldCulture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
 
-        IO.File.WriteAllLines(sFile, {sMEst, "3,4,100,0,50", "3,4,100,0,70", "3,4,100,1,20", "5,6,100,0,30"})
+        IO.File.WriteAllLines(sFile, {sMEst, "3,4,100,0,50.5", "3,4,100,0,70", "3,4,100,1,20", "5,6,100,0,30"})
+        ' A culture with a decimal comma must not change the numbers that MATLAB reads.
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
         Console.SetOut(sOut)
         FWintern.Main({sFile, "0", "2"})
         Console.SetOut(oldOut)
+        Threading.Thread.CurrentThread.CurrentCulture = oldCulture
         IO.File.Delete(sFile)
-        Assert.Equal({"clear cellL cellR;", "cellL{1}=[3 50 70];cellL{2}=[5 30];", "cellR{1}=[4 20];", "PlotPitchEst(cellL,cellR);"}, Split(sOut.ToString().Trim(), Environment.NewLine))
+        Assert.Equal({"clear cellL cellR;", "cellL{1}=[3 50.5 70];cellL{2}=[5 30];", "cellR{1}=[4 20];", "PlotPitchEst(cellL,cellR);"}, Split(sOut.ToString().Trim(), Environment.NewLine))
     End Sub
 
     <Fact>
