@@ -381,7 +381,6 @@ Module Result
     Public Sub MEstShowMedianValues()
         Dim xi As Integer
         Dim yi As Integer
-        Dim zi As Integer
         Dim lCh As Integer
         Dim lEl As Integer
         Dim sPP As Double
@@ -447,19 +446,18 @@ Module Result
             .AddCol("Values", clsItemList.ItemListFlags.ifString, "", 0, 0)
             .ItemCount = lRet + 1
             For yi = 0 To lRet
-                zi = yi
-                f.ResultList.Item(yi, 0) = CStr(sRet(zi).sPP)
-                f.ResultList.Item(yi, 1) = CStr(sRet(zi).lCh)
-                f.ResultList.Item(yi, 2) = CStr(sRet(zi).lEl)
-                f.ResultList.Item(yi, 3) = TStr(Math.Round(Median(sRet(zi).sArr), 1))
+                f.ResultList.Item(yi, 0) = CStr(sRet(yi).sPP)
+                f.ResultList.Item(yi, 1) = CStr(sRet(yi).lCh)
+                f.ResultList.Item(yi, 2) = CStr(sRet(yi).lEl)
+                f.ResultList.Item(yi, 3) = TStr(Math.Round(Median(sRet(yi).sArr), 1))
                 ' Median sorts only groups with three or more values, so this sort is what makes
                 ' the listed values ascending for a two-value group too.
-                Quicksort(sRet(zi).sArr, 0, sRet(zi).lCnt - 1)
+                Quicksort(sRet(yi).sArr, 0, sRet(yi).lCnt - 1)
                 sTmp = ""
-                For xi = 0 To sRet(zi).lCnt - 1
+                For xi = 0 To sRet(yi).lCnt - 1
                     ' The listed values are separated by spaces, and the string ends with a
                     ' trailing space.
-                    sTmp = sTmp & TStr(Math.Round(sRet(zi).sArr(xi), 1)) & " "
+                    sTmp = sTmp & TStr(Math.Round(sRet(yi).sArr(xi), 1)) & " "
                 Next xi
                 f.ResultList.Item(yi, 4) = sTmp
             Next yi
@@ -473,7 +471,6 @@ Module Result
     Public Sub MEstShowMeanValues()
         Dim xi As Integer
         Dim yi As Integer
-        Dim zi As Integer
         Dim lCh As Integer
         Dim lEl As Integer
         Dim sPP As Double
@@ -534,17 +531,16 @@ Module Result
             .AddCol("Std", clsItemList.ItemListFlags.ifString, "", 0, 0)
             .ItemCount = lRet + 1
             For yi = 0 To lRet
-                zi = yi
-                f.ResultList.Item(yi, 0) = CStr(sRet(zi).sPP)
-                f.ResultList.Item(yi, 1) = CStr(sRet(zi).lCh)
-                f.ResultList.Item(yi, 2) = CStr(sRet(zi).lEl)
-                f.ResultList.Item(yi, 3) = TStr(Math.Round(sRet(zi).sSum / sRet(zi).lCnt, 1))
+                f.ResultList.Item(yi, 0) = CStr(sRet(yi).sPP)
+                f.ResultList.Item(yi, 1) = CStr(sRet(yi).lCh)
+                f.ResultList.Item(yi, 2) = CStr(sRet(yi).lEl)
+                f.ResultList.Item(yi, 3) = TStr(Math.Round(sRet(yi).sSum / sRet(yi).lCnt, 1))
                 ' A single value would make n−1 zero, so "NA" is shown instead.
-                If sRet(zi).lCnt > 1 Then
+                If sRet(yi).lCnt > 1 Then
                     ' This is the sample standard deviation, sqrt((Σx² − (Σx)²/n)/(n−1)). Example:
                     ' values 2 and 4 give a sum of 6 and a sum of squares of 20. Then (20 −
                     ' 36/2)/1 = 2, and sqrt(2) is shown as 1.4.
-                    f.ResultList.Item(yi, 4) = TStr(Math.Round(Math.Sqrt((sRet(zi).sSumSqr - sRet(zi).sSum * sRet(zi).sSum / sRet(zi).lCnt) / (sRet(zi).lCnt - 1)), 1))
+                    f.ResultList.Item(yi, 4) = TStr(Math.Round(Math.Sqrt((sRet(yi).sSumSqr - sRet(yi).sSum * sRet(yi).sSum / sRet(yi).lCnt) / (sRet(yi).lCnt - 1)), 1))
                 Else
                     f.ResultList.Item(yi, 4) = "NA"
                 End If
@@ -628,7 +624,6 @@ Module Result
     Public Sub MEstPlotMedianValues()
         Dim xi As Integer
         Dim yi As Integer
-        Dim zi As Integer
         Dim lCh As Integer
         Dim lEl As Integer
         Dim sPP As Double
@@ -700,19 +695,18 @@ Module Result
         ' electrode number followed by the raw responses in item order. Example: "cellL{1}=[5 3.2
         ' 4];". The counters start at 1 to match MATLAB indexing.
         For yi = 0 To lRet
-            zi = yi
-            If sRet(zi).lCh = 0 Then
+            If sRet(yi).lCh = 0 Then
                 lCnt1 = lCnt1 + 1
-                sL = sL & "cellL{" & lCnt1 & "}=[" & sRet(zi).lEl
-                For xi = 0 To sRet(zi).lCnt - 1
-                    sL = sL & " " & sRet(zi).sArr(xi).ToString(Globalization.CultureInfo.InvariantCulture)
+                sL = sL & "cellL{" & lCnt1 & "}=[" & sRet(yi).lEl
+                For xi = 0 To sRet(yi).lCnt - 1
+                    sL = sL & " " & sRet(yi).sArr(xi).ToString(Globalization.CultureInfo.InvariantCulture)
                 Next xi
                 sL = sL & "];"
             Else
                 lCnt2 = lCnt2 + 1
-                sR = sR & "cellR{" & lCnt2 & "}=[" & sRet(zi).lEl
-                For xi = 0 To sRet(zi).lCnt - 1
-                    sR = sR & " " & sRet(zi).sArr(xi).ToString(Globalization.CultureInfo.InvariantCulture)
+                sR = sR & "cellR{" & lCnt2 & "}=[" & sRet(yi).lEl
+                For xi = 0 To sRet(yi).lCnt - 1
+                    sR = sR & " " & sRet(yi).sArr(xi).ToString(Globalization.CultureInfo.InvariantCulture)
                 Next xi
                 sR = sR & "];"
             End If
