@@ -194,7 +194,7 @@ Module Result
     ''' Exchange sort by left electrode, then by right electrode. The pulse period plays no part in
     ''' the order.
     ''' </summary>
-    Private Function SortArray(ByRef ItemArr() As CStimItem)
+    Private Sub SortArray(ByRef ItemArr() As CStimItem)
         Dim Hilfsfeld(0) As CStimItem
 
         For i As Integer = 0 To UBound(ItemArr) - 1
@@ -214,7 +214,7 @@ Module Result
                 End If
             Next j
         Next i
-    End Function
+    End Sub
 
     Public Sub CStimShowRanking()
         Dim xi As Integer
