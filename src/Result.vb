@@ -588,32 +588,31 @@ Module Result
     ''' </summary>
     Public Sub Quicksort(ByRef List As Double(), ByRef Min As Short, ByRef Max As Short)
         Dim X, Y As Short
-        Dim Median As Double
+        Dim Pivot As Double
 
         If Min >= Max Then Exit Sub
         ' CShort rounds to nearest, so the pivot index can be any value from Min to Max inclusive.
         Y = CShort((Max - Min) * Rnd() + Min)
-        ' Here "Median" is just the pivot value. It is lifted out and List(Min) is copied into its
-        ' slot, leaving a hole at Min. The partition then fills that hole alternately from the
-        ' right and from the left.
-        Median = List(Y) : List(Y) = List(Min)
+        ' The pivot value is lifted out and List(Min) is copied into its slot, leaving a hole at
+        ' Min. The partition then fills that hole alternately from the right and from the left.
+        Pivot = List(Y) : List(Y) = List(Min)
         X = Min : Y = Max
         Do
             ' Values equal to the pivot stay on the right side.
-            While List(Y) >= Median
+            While List(Y) >= Pivot
                 Y = Y - 1
                 If Y <= X Then Exit While
             End While
             ' The scans have met, so the pivot goes into the remaining hole, which is its final
             ' sorted position.
-            If Y <= X Then List(X) = Median : Exit Do
+            If Y <= X Then List(X) = Pivot : Exit Do
             List(X) = List(Y)
             X = X + 1
-            While List(X) < Median
+            While List(X) < Pivot
                 X = X + 1
                 If X >= Y Then Exit While
             End While
-            If X >= Y Then X = Y : List(Y) = Median : Exit Do
+            If X >= Y Then X = Y : List(Y) = Pivot : Exit Do
             List(Y) = List(X)
         Loop
         ' X holds the pivot and is left out of both recursive calls.
