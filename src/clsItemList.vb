@@ -14,7 +14,7 @@ Public Class clsItemList
     End Sub
 
     ''' <summary>Adds a column at the right; rows that exist get an empty cell there.</summary>
-    Public Sub AddCol(ByVal sName As String, ByVal lFlags As ItemListFlags, ByVal sDefault As String, ByVal lMin As Double, ByVal lMax As Double)
+    Public Sub AddCol(ByVal sName As String, ByVal lFlags As ItemListFlags, ByVal sDefault As String, ByVal lMin As Integer, ByVal lMax As Integer)
         Dim xi As Integer
 
         Columns.Add(sName, sName)
