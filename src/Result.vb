@@ -967,15 +967,15 @@ Module Result
         Dim ci As Integer
         Dim xi As Integer
         Dim arrRes(1) As Integer
-        Dim lEl As Integer
+        Dim lResp As Integer
         With FWintern.ItemList
             For xi = 0 To .ItemCount - 1
                 If .Item(xi, "RESPONSE") <> "" Then
-                    lEl = .Item(xi, "RESPONSE")
+                    lResp = .Item(xi, "RESPONSE")
                     ' Only responses 0 (left) and 1 (right) are counted. ci counts these valid
                     ' responses, so the two percentages always add up to 100.
-                    If lEl > -1 And lEl < 2 Then
-                        arrRes(lEl) = arrRes(lEl) + 1
+                    If lResp > -1 And lResp < 2 Then
+                        arrRes(lResp) = arrRes(lResp) + 1
                         ci = ci + 1
                     End If
                 End If
